@@ -76,7 +76,7 @@ Partial Public Class HomePage
 
                     MachineName.Value = Environment.MachineName
 
-                    command.CommandType = Data.CommandType.StoredProcedure
+                    command.CommandType = CommandType.StoredProcedure
                     command.CommandText = "FetchJobCollection"
                     command.Parameters.Add(MachineName)
                     command.Notification = Nothing
