@@ -125,7 +125,9 @@ Partial Public Class HomePage
 
                 ' Column 0 is the job ID and is checked against the print log, so a job opens only
                 ' once; after the log is cleared, any job the procedure still returns opens again.
-                If Not lbPrintLog.Items.Contains(dr.GetValue(0)) = True Then
+                ' The change notification runs this on a background thread, so the log is read on
+                ' the UI thread.
+                If Not Dispatcher.Invoke(Function() lbPrintLog.Items.Contains(dr.GetValue(0))) = True Then
 
                     Dispatcher.Invoke(Sub() Me.lbPrintLog.Items.Add(dr.GetValue(0)))
 
@@ -218,7 +220,7 @@ Partial Public Class HomePage
 
     Function CheckRegEntry() As Boolean
         Dim rv As Boolean = False
-        Dim regKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
+        Dim regKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", False)
         ' A missing value comes back as Nothing, which compares equal to "", so it counts as not
         ' registered.
         If regKey.GetValue("PrintTrackerClient") <> "" Then
@@ -260,7 +262,9 @@ Partial Public Class HomePage
 
     Private Sub Window_Closing(ByVal sender As Object, ByVal e As CancelEventArgs)
         Try
-            ' Stops the listener that Window_Loaded started for this connection string.
+            ' Takes the tray icon away, then stops the listener that Window_Loaded started for this
+            ' connection string.
+            nIcon.Dispose()
             SqlDependency.[Stop](connectionString)
         Catch ex As Exception
 

@@ -61,6 +61,15 @@ Public Class MainWindow
         GetCurrentCase()
     End Sub
 
+    ' A handler code typed into the box replaces the empty one, and the most recent matter is read
+    ' again for it.
+    Private Sub txtLoggedInHandler_LostFocus(sender As Object, e As RoutedEventArgs) Handles txtLoggedInHandler.LostFocus
+        If _sHandler <> txtLoggedInHandler.Text Then
+            _sHandler = txtLoggedInHandler.Text
+            GetCurrentCase()
+        End If
+    End Sub
+
     Private Sub PlaceLowerRight()
         Dim desktopWorkingArea As System.Windows.Rect = System.Windows.SystemParameters.WorkArea
         Me.Left = desktopWorkingArea.Right - Me.Width
@@ -227,6 +236,7 @@ Public Class MainWindow
         End If
 
         If LMKey Is Nothing Then
+            If CUKey IsNot Nothing Then CUKey.Close()
             ' Exit Function returns Nothing, which the caller's comparison with "" treats as
             ' empty.
             Exit Function
@@ -243,7 +253,13 @@ Public Class MainWindow
             Catch
             End Try
         End If
+        LMKey.Close()
+        CUKey.Close()
+        If MainKey Is Nothing Then
+            Exit Function
+        End If
         Dim sHandler As String = CStr(MainKey.GetValue("KHDesktopHandler", ""))
+        MainKey.Close()
         Return sHandler
     End Function
 
@@ -319,6 +335,8 @@ Public Class MainWindow
             End Try
         End If
 
+        AppsKey.Close()
+        CUKey.Close()
         If MainKey Is Nothing Then
             Return Nothing
         Else
