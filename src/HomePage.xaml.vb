@@ -20,7 +20,7 @@ Partial Public Class HomePage
     Dim IsEnableDebugging As Boolean = True
     Dim ShowDBConfig As Boolean = CBool(ConfigurationManager.AppSettings("ShowDBConfiguration").ToString)
     Dim RetryConnectionTime As String = ConfigurationManager.AppSettings("RetryConnectionTime").ToString
-    Private cmdAruguments As String() = Environment.GetCommandLineArgs()
+    Private cmdArguments As String() = Environment.GetCommandLineArgs()
     Private dispatcherTimer As New System.Windows.Threading.DispatcherTimer
     Public Sub New()
 
@@ -59,7 +59,7 @@ Partial Public Class HomePage
         Catch securityException As Exception
             Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(securityException.Message.ToString))
 
-            Dispatcher.Invoke(Sub() Me.ChangePrinterSatus("Failed"))
+            Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
             Return False
         End Try
     End Function
@@ -145,11 +145,11 @@ Partial Public Class HomePage
                     Dim printvalue As String = String.Empty
                     ' The first command-line argument, or an empty string when there is none, goes
                     ' to every print window.
-                    If cmdAruguments.Length > 1 Then
-                        If cmdAruguments(1) = "" Then
+                    If cmdArguments.Length > 1 Then
+                        If cmdArguments(1) = "" Then
                             printvalue = ""
                         Else
-                            printvalue = cmdAruguments(1).ToString
+                            printvalue = cmdArguments(1).ToString
                         End If
                     Else
                         printvalue = ""
@@ -172,7 +172,7 @@ Partial Public Class HomePage
         Catch ex As Exception
             Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
 
-            Dispatcher.Invoke(Sub() Me.ChangePrinterSatus("Failed"))
+            Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
     End Sub
 
@@ -192,7 +192,7 @@ Partial Public Class HomePage
 
             Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
 
-            Dispatcher.Invoke(Sub() Me.ChangePrinterSatus("Failed"))
+            Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
 
     End Sub
@@ -235,7 +235,7 @@ Partial Public Class HomePage
 
             AddHandler dispatcherTimer.Tick, AddressOf dispatcherTimer_Tick
             dispatcherTimer.Interval = TimeSpan.FromMilliseconds(1000)
-            ChangePrinterSatus("Good")
+            ChangePrinterStatus("Good")
 
             lblDebuggingStatus.Text = "Debugging Mode: " & IsEnableDebugging.ToString
             ChangeVisibility()
@@ -255,7 +255,7 @@ Partial Public Class HomePage
         Catch ex As Exception
 
             Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
-            Dispatcher.Invoke(Sub() Me.ChangePrinterSatus("Failed"))
+            Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
 
     End Sub
@@ -269,7 +269,7 @@ Partial Public Class HomePage
         Catch ex As Exception
 
             Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
-            Dispatcher.Invoke(Sub() Me.ChangePrinterSatus("Failed"))
+            Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
     End Sub
 
@@ -280,12 +280,12 @@ Partial Public Class HomePage
 
 
             Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
-            Dispatcher.Invoke(Sub() Me.ChangePrinterSatus("Failed"))
+            Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
 
     End Sub
 
-    Private Sub ChangePrinterSatus(Status As String)
+    Private Sub ChangePrinterStatus(Status As String)
         ' Failed starts the retry countdown and shows the window, even when it was running in the
         ' background; any other status stops the countdown.
         If Status = "Failed" Then
@@ -334,7 +334,7 @@ Partial Public Class HomePage
         Catch ex As Exception
 
             Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
-            Dispatcher.Invoke(Sub() Me.ChangePrinterSatus("Failed"))
+            Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
     End Sub
 
@@ -348,13 +348,13 @@ Partial Public Class HomePage
             Dim connectionString As String = ConfigurationManager.ConnectionStrings("EvlavelPrintJobConn").ConnectionString
             SqlDependency.[Stop](connectionString)
             SqlDependency.Start(connectionString)
-            ChangePrinterSatus("Good")
+            ChangePrinterStatus("Good")
             lblDebuggingStatus.Text = "Debugging Mode: " & IsEnableDebugging.ToString
             ChangeVisibility()
             Me.GetPrinterJob()
         Catch ex As Exception
             Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
-            Dispatcher.Invoke(Sub() Me.ChangePrinterSatus("Failed"))
+            Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
 
         End Try
     End Sub
@@ -376,7 +376,7 @@ Partial Public Class HomePage
 
     End Sub
 
-    Private Sub notifyIcon1_DoubleClick(ByVal Sender As Object, ByVal e As EventArgs) Handles nIcon.DoubleClick
+    Private Sub nIcon_DoubleClick(ByVal Sender As Object, ByVal e As EventArgs) Handles nIcon.DoubleClick
         If Me.Visibility = Windows.Visibility.Hidden Then
             Me.Visibility = Windows.Visibility.Visible
         End If
@@ -396,7 +396,7 @@ Partial Public Class HomePage
         ' This is a string comparison, so RetryConnectionTime must be plain integer text such as
         ' "30" or the retry never fires.
         If lblRetryConnection.Content = RetryConnectionTime Then
-            ' If the restart fails, ChangePrinterSatus("Failed") restarts the timer, and the
+            ' If the restart fails, ChangePrinterStatus("Failed") restarts the timer, and the
             ' counter is reset to 0 for the next round.
             Me.RestartConnection()
             lblRetryConnection.Content = "0"
