@@ -57,7 +57,7 @@ Partial Public Class HomePage
             clientPermission.Demand()
             Return True
         Catch securityException As Exception
-            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(securityException.Message.ToString))
+            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(securityException.Message))
 
             Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
             Return False
@@ -149,7 +149,7 @@ Partial Public Class HomePage
                         If cmdArguments(1) = "" Then
                             printvalue = ""
                         Else
-                            printvalue = cmdArguments(1).ToString
+                            printvalue = cmdArguments(1)
                         End If
                     Else
                         printvalue = ""
@@ -170,7 +170,7 @@ Partial Public Class HomePage
                 End If
             End While
         Catch ex As Exception
-            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
+            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message))
 
             Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
@@ -190,7 +190,7 @@ Partial Public Class HomePage
             RemoveHandler dep.OnChange, AddressOf dep_onchange
         Catch ex As Exception
 
-            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
+            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message))
 
             Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
@@ -254,7 +254,7 @@ Partial Public Class HomePage
             End If
         Catch ex As Exception
 
-            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
+            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message))
             Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
 
@@ -265,10 +265,10 @@ Partial Public Class HomePage
             ' Takes the tray icon away, then stops the listener that Window_Loaded started for this
             ' connection string.
             nIcon.Dispose()
-            SqlDependency.[Stop](connectionString)
+            SqlDependency.Stop(connectionString)
         Catch ex As Exception
 
-            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
+            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message))
             Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
     End Sub
@@ -279,7 +279,7 @@ Partial Public Class HomePage
         Catch ex As Exception
 
 
-            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
+            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message))
             Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
 
@@ -319,11 +319,11 @@ Partial Public Class HomePage
         If ShowDBConfig Then
             ' Everything from "Password" onward is cut off, so "Server=a;Password=b" shows
             ' "Server=a;". The match is case-sensitive.
-            Dim passwordIndex As Integer = connectionString.ToString.IndexOf("Password")
+            Dim passwordIndex As Integer = connectionString.IndexOf("Password")
             If passwordIndex >= 0 Then
-                lbDatabaseInfo.Text = connectionString.ToString.Substring(0, passwordIndex)
+                lbDatabaseInfo.Text = connectionString.Substring(0, passwordIndex)
             Else
-                lbDatabaseInfo.Text = connectionString.ToString
+                lbDatabaseInfo.Text = connectionString
             End If
         End If
 
@@ -333,7 +333,7 @@ Partial Public Class HomePage
             Me.lbEventLog.Items.Clear()
         Catch ex As Exception
 
-            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
+            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message))
             Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
         End Try
     End Sub
@@ -346,14 +346,14 @@ Partial Public Class HomePage
             ' Reads the same configured string as the field and stops the listener before starting
             ' it again.
             Dim connectionString As String = ConfigurationManager.ConnectionStrings("EvlavelPrintJobConn").ConnectionString
-            SqlDependency.[Stop](connectionString)
+            SqlDependency.Stop(connectionString)
             SqlDependency.Start(connectionString)
             ChangePrinterStatus("Good")
             lblDebuggingStatus.Text = "Debugging Mode: " & IsEnableDebugging.ToString
             ChangeVisibility()
             Me.GetPrinterJob()
         Catch ex As Exception
-            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message.ToString))
+            Dispatcher.Invoke(Sub() Me.lbEventLog.Items.Add(ex.Message))
             Dispatcher.Invoke(Sub() Me.ChangePrinterStatus("Failed"))
 
         End Try

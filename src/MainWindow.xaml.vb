@@ -138,7 +138,7 @@ Public Class MainWindow
             oParam(7) = New OleDbParameter("@ApplicationType", GetApplicationTypebyFileName(OriginalFileName.Trim()))
             oKhData.ExecuteNonQuery("ky_UpdateMatterDetailsForPrintJob", oParam)
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString())
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
@@ -175,7 +175,7 @@ Public Class MainWindow
                 End If
             End If
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString())
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
