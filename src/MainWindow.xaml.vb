@@ -42,8 +42,7 @@ Public Class MainWindow
         If txtFileName.IsReadOnly = False Then txtFileName.Focus()
         ' Checking if handler code is passed
         If LoggedInHandler = String.Empty Then
-            Dim sLoggedInHandler As String = String.Empty
-            sLoggedInHandler = GetCurrentWindowsLoginID()
+            Dim sLoggedInHandler As String = GetCurrentWindowsLoginID()
             If Not sLoggedInHandler = "" Then
                 txtLoggedInHandler.Text = sLoggedInHandler
             Else
@@ -210,20 +209,10 @@ Public Class MainWindow
     ''' subkeys. Each subkey is opened or else created. A missing value gives "".
     ''' </summary>
     Public Function GetCurrentWindowsLoginID() As String
-        Dim sCurrentUserLogin As String = ""
-
-        Dim sBaseKey As String = ""
-        Dim sKey As String = ""
-        Dim sSid As String = ""
-
         Dim LMKey As RegistryKey = Nothing
         Dim CUKey As RegistryKey
 
-        Dim oUID As Long = 0
-        Dim bWindowsUser As Boolean = False
-
         CUKey = GetAppRegistryKey()
-        LMKey = Nothing
         Try
             LMKey = CUKey.OpenSubKey(oKhData.KeyhouseServer, RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch
@@ -269,16 +258,6 @@ Public Class MainWindow
     ''' opened nor created.
     ''' </summary>
     Friend Shared Function GetAppRegistryKey() As Microsoft.Win32.RegistryKey
-        Dim sAppName As String = ""
-        Try
-            sAppName = Reflection.Assembly.GetExecutingAssembly.GetName.ToString
-            sAppName = sAppName.Substring(0, sAppName.IndexOf(","))
-        Catch ex As Exception
-        End Try
-        If String.IsNullOrEmpty(sAppName) Then
-            sAppName = "Unknown"
-        End If
-
         Dim CUKey As Microsoft.Win32.RegistryKey = Nothing
         Try
             CUKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software",
@@ -337,11 +316,7 @@ Public Class MainWindow
 
         AppsKey.Close()
         CUKey.Close()
-        If MainKey Is Nothing Then
-            Return Nothing
-        Else
-            Return MainKey
-        End If
+        Return MainKey
 
     End Function
 
@@ -349,16 +324,15 @@ Public Class MainWindow
     Public Function GetApplicationTypebyFileName(ByVal FileName As String) As String
         Dim AppType As String = "Unknown Type"
         Dim strFilePath As String = String.Format("C:\{0}", FileName)
-        ' The path is lowercased first, so the cases above only need lowercase keys, e.g.
+        ' The path is lowercased first, so the cases below only need lowercase keys, e.g.
         ' "Report.PDF" gives ".pdf" and "Adobe Document".
         Dim extension As String = Path.GetExtension(strFilePath.ToLower)
         If extension = String.Empty Then
             FileName = FileName.ToLower
-            Dim foo = True
             ' Select Case True picks the first Case whose Contains test is true, so keyword order
             ' decides ties. For example, "microsoft word - notepad.txt" has an extension and never
             ' gets here. With no match, control falls through to the extension switch below.
-            Select Case foo
+            Select Case True
                 Case FileName.Contains("outlook")
                     AppType = "Microsoft Outlook"
                     Return AppType
@@ -393,8 +367,6 @@ Public Class MainWindow
                 AppType = "WordPad"
             Case ".ppt"
                 AppType = "Microsoft Powerpoint 97/2000/XP/2003"
-            Case ".pptx"
-                AppType = "Microsoft Powerpoint 2007/2010"
             Case ".pptx"
                 AppType = "Microsoft Powerpoint 2007/2010"
             Case ".xps"
